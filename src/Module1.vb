@@ -224,7 +224,7 @@ Partial Module Module1
             ' The time is truncated to 0.1 ms. A decimal comma is replaced with a point so it does
             ' not split the CSV column.
             Console.WriteLine(MAC & "," & IPAddress & "," & (Fix(sw.Elapsed.TotalMilliseconds * 10) / 10).ToString.Replace(",", ".") & "ms," & hostname & "," & Vendor)
-            DetectedDevices = DetectedDevices + 1
+            Interlocked.Increment(DetectedDevices)
         End If
     End Sub
 
