@@ -25,7 +25,7 @@ Partial Module Module1
         Console.WriteLine("   ARPScan by Northwind.example (c) 2016   ")
         Console.WriteLine("----------------------------------------")
         Dim Netmasklength As Byte = 0
-        Dim NetmaskNum As UInt32
+        Dim AddressNum As UInt32
         Dim NetmaskBytes As Byte()
         Dim InputStr As String = ""
         Dim DefaultIP As String = ""
@@ -48,8 +48,8 @@ Partial Module Module1
                                 ' on the last interface that is up wins.
                                 DefaultIP = uni.Address.ToString()
                                 DefaultMASK = uni.IPv4Mask.ToString()
-                                Dim ba As Byte() = BitConverter.GetBytes(Convert.ToUInt32(uni.IPv4Mask.Address))
-                                Dim netmaskBits As String = Convert.ToString(ba(0), 2) & Convert.ToString(ba(1), 2) & Convert.ToString(ba(2), 2) & Convert.ToString(ba(3), 2)
+                                Dim MaskBytes As Byte() = BitConverter.GetBytes(Convert.ToUInt32(uni.IPv4Mask.Address))
+                                Dim netmaskBits As String = Convert.ToString(MaskBytes(0), 2) & Convert.ToString(MaskBytes(1), 2) & Convert.ToString(MaskBytes(2), 2) & Convert.ToString(MaskBytes(3), 2)
                                 Netmasklength = CByte(netmaskBits.Replace("0", "").Length)
                             End If
                         Next
@@ -84,44 +84,44 @@ Partial Module Module1
 
         ' In this layout the first octet sits in the low byte. The masks built below use the same
         ' order.
-        NetmaskNum = Convert.ToUInt32(NetAddress.Address)
+        AddressNum = Convert.ToUInt32(NetAddress.Address)
 
-        Dim iv As Integer = 1
+        Dim BitPosition As Integer = 1
 
-        Dim HexNetmask As String = ""
-        Dim BinNetmask As String = ""
+        Dim MaskBits As String = ""
+        Dim ComplementBits As String = ""
 
-        For xx As Integer = 0 To 3
-            Dim imask As String = ""
-            Dim bmask As String = ""
-            For xy As Integer = 0 To 7
-                If iv > Netmasklength Then
-                    imask = imask & "0"
-                    bmask = bmask & "1"
+        For Octet As Integer = 0 To 3
+            Dim OctetMaskBits As String = ""
+            Dim OctetComplementBits As String = ""
+            For Bit As Integer = 0 To 7
+                If BitPosition > Netmasklength Then
+                    OctetMaskBits = OctetMaskBits & "0"
+                    OctetComplementBits = OctetComplementBits & "1"
                 Else
-                    imask = imask & "1"
-                    bmask = bmask & "0"
+                    OctetMaskBits = OctetMaskBits & "1"
+                    OctetComplementBits = OctetComplementBits & "0"
                 End If
-                iv = iv + 1
+                BitPosition = BitPosition + 1
             Next
             ' Prepending puts mask bits 1-8 in the low byte. For example, /20 gives the binary
             ' string 00000000 11110000 11111111 11111111.
-            HexNetmask = imask & HexNetmask
-            BinNetmask = bmask & BinNetmask
+            MaskBits = OctetMaskBits & MaskBits
+            ComplementBits = OctetComplementBits & ComplementBits
         Next
 
-        Dim Netmask As UInteger = Convert.ToUInt32(HexNetmask, 2)
-        Dim NetmaskComplement As UInteger = Convert.ToUInt32(BinNetmask, 2)
+        Dim Netmask As UInteger = Convert.ToUInt32(MaskBits, 2)
+        Dim NetmaskComplement As UInteger = Convert.ToUInt32(ComplementBits, 2)
 
-        Dim Subnet As UInteger = NetmaskNum And Netmask
-        Dim Broadcast As UInteger = NetmaskNum Or NetmaskComplement
+        Dim Subnet As UInteger = AddressNum And Netmask
+        Dim Broadcast As UInteger = AddressNum Or NetmaskComplement
 
-        NetmaskBytes = BitConverter.GetBytes(NetmaskNum)
+        NetmaskBytes = BitConverter.GetBytes(AddressNum)
 
-        Dim EndAddress As Byte() = BitConverter.GetBytes(Subnet)
+        Dim NetworkAddress As Byte() = BitConverter.GetBytes(Subnet)
         Dim BroadcastAddress As Byte() = BitConverter.GetBytes(Broadcast)
 
-        Console.WriteLine("Network address:" & EndAddress(0).ToString() & "." & EndAddress(1).ToString & "." & EndAddress(2).ToString() & "." & EndAddress(3).ToString())
+        Console.WriteLine("Network address:" & NetworkAddress(0).ToString() & "." & NetworkAddress(1).ToString & "." & NetworkAddress(2).ToString() & "." & NetworkAddress(3).ToString())
         Console.WriteLine("Broadcast address:" & BroadcastAddress(0).ToString & "." & BroadcastAddress(1).ToString & "." & BroadcastAddress(2).ToString & "." & BroadcastAddress(3).ToString)
         ' Lengths /31 and /32 were rejected above, so the count is never below 2. A /30 gives 2.
         Console.WriteLine("Number of possible addresses:" & ((2 ^ (32 - Netmasklength)) - 2).ToString)
@@ -130,36 +130,36 @@ Partial Module Module1
 
         Console.WriteLine("Scanning ...")
 
-        Dim TheThread As Thread = New Thread(AddressOf PopulateVendors1)
-        TheThread.Start()
+        Dim VendorThread1 As Thread = New Thread(AddressOf PopulateVendors1)
+        VendorThread1.Start()
 
-        Dim TheThread1 As Thread = New Thread(AddressOf PopulateVendors2)
-        TheThread1.Start()
+        Dim VendorThread2 As Thread = New Thread(AddressOf PopulateVendors2)
+        VendorThread2.Start()
 
-        Dim TheThread2 As Thread = New Thread(AddressOf PopulateVendors3)
-        TheThread2.Start()
+        Dim VendorThread3 As Thread = New Thread(AddressOf PopulateVendors3)
+        VendorThread3.Start()
 
-        Dim TheThread3 As Thread = New Thread(AddressOf PopulateVendors4)
-        TheThread3.Start()
+        Dim VendorThread4 As Thread = New Thread(AddressOf PopulateVendors4)
+        VendorThread4.Start()
 
 
-        TheThread.Join()
-        TheThread1.Join()
-        TheThread2.Join()
-        TheThread3.Join()
+        VendorThread1.Join()
+        VendorThread2.Join()
+        VendorThread3.Join()
+        VendorThread4.Join()
 
         Console.WriteLine()
         Console.WriteLine("MAC Address,IP Address,Response time,DNS Name,Vendor")
 
-        Dim Network As Byte() = {EndAddress(3), EndAddress(2), EndAddress(1), EndAddress(0)}
+        Dim NetworkBytes As Byte() = {NetworkAddress(3), NetworkAddress(2), NetworkAddress(1), NetworkAddress(0)}
         Dim BroadcastBytes As Byte() = {BroadcastAddress(3), BroadcastAddress(2), BroadcastAddress(1), BroadcastAddress(0)}
 
-        Dim one As UInt32 = BitConverter.ToUInt32(Network, 0)
-        Dim two As UInt32 = BitConverter.ToUInt32(BroadcastBytes, 0)
+        Dim NetworkNum As UInt32 = BitConverter.ToUInt32(NetworkBytes, 0)
+        Dim BroadcastNum As UInt32 = BitConverter.ToUInt32(BroadcastBytes, 0)
 
 
-        Dim all As List(Of Thread) = New List(Of Thread)
-        For i As UInt32 = one + 1 To two - 1
+        Dim ProbeThreads As List(Of Thread) = New List(Of Thread)
+        For i As UInt32 = NetworkNum + 1 To BroadcastNum - 1
 
             ' Limits concurrent probes to about 1000. The count is recomputed from the list after
             ' stopped threads are pruned.
@@ -167,29 +167,29 @@ Partial Module Module1
                 Thread.Sleep(100)
 
 
-                For ix As Long = all.Count - 1 To 1 Step -1
-                    If all(ix).ThreadState = System.Threading.ThreadState.Stopped Then
-                        all.RemoveAt(ix)
+                For ix As Long = ProbeThreads.Count - 1 To 1 Step -1
+                    If ProbeThreads(ix).ThreadState = System.Threading.ThreadState.Stopped Then
+                        ProbeThreads.RemoveAt(ix)
                     End If
                 Next
 
-                activethreads = all.Count
+                activethreads = ProbeThreads.Count
             End While
 
-            Dim bASD As Byte() = BitConverter.GetBytes(i)
+            Dim HostBytes As Byte() = BitConverter.GetBytes(i)
 
             ' After the reversal, byte 3 holds the first octet.
-            Dim aASD As String = bASD(3).ToString & "." & bASD(2).ToString & "." & bASD(1).ToString & "." & bASD(0).ToString
+            Dim HostIP As String = HostBytes(3).ToString & "." & HostBytes(2).ToString & "." & HostBytes(1).ToString & "." & HostBytes(0).ToString
 
-            Dim other As Thread = New Thread(AddressOf TestIP)
-            other.Start(aASD)
-            all.Add(other)
+            Dim ProbeThread As Thread = New Thread(AddressOf TestIP)
+            ProbeThread.Start(HostIP)
+            ProbeThreads.Add(ProbeThread)
             activethreads = activethreads + 1
         Next
 
         ' Waiting for every probe makes the device count final before it is printed.
-        For Each mythread As Thread In all
-            mythread.Join()
+        For Each ProbeThread As Thread In ProbeThreads
+            ProbeThread.Join()
         Next
 
         Console.WriteLine()
