@@ -26,10 +26,8 @@ Partial Module Module1
         Console.WriteLine("----------------------------------------")
         Dim Netmasklength As Byte = 0
         Dim AddressNum As UInt32
-        Dim NetmaskBytes As Byte()
         Dim InputStr As String = ""
         Dim DefaultIP As String = ""
-        Dim DefaultMASK As String = ""
 
         InputStr = Command()
 
@@ -47,7 +45,6 @@ Partial Module Module1
                                 ' Each match overwrites the earlier ones, so the last IPv4 address
                                 ' on the last interface that is up wins.
                                 DefaultIP = uni.Address.ToString()
-                                DefaultMASK = uni.IPv4Mask.ToString()
                                 Dim MaskBytes As Byte() = BitConverter.GetBytes(Convert.ToUInt32(uni.IPv4Mask.Address))
                                 Dim netmaskBits As String = Convert.ToString(MaskBytes(0), 2) & Convert.ToString(MaskBytes(1), 2) & Convert.ToString(MaskBytes(2), 2) & Convert.ToString(MaskBytes(3), 2)
                                 Netmasklength = CByte(netmaskBits.Replace("0", "").Length)
@@ -115,8 +112,6 @@ Partial Module Module1
 
         Dim Subnet As UInteger = AddressNum And Netmask
         Dim Broadcast As UInteger = AddressNum Or NetmaskComplement
-
-        NetmaskBytes = BitConverter.GetBytes(AddressNum)
 
         Dim NetworkAddress As Byte() = BitConverter.GetBytes(Subnet)
         Dim BroadcastAddress As Byte() = BitConverter.GetBytes(Broadcast)
