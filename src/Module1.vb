@@ -223,15 +223,14 @@ Partial Module Module1
         End If
     End Sub
 
-    Public Function GetMAC(ByVal IPA As String)
+    Public Function GetMAC(ByVal IPA As String) As String
         Dim targetIP As IPAddress = IPAddress.Parse(IPA)
         ' New Byte(6) allocates 7 bytes, indexes 0 to 6.
         Dim pMacAddr() As Byte = New Byte(6) {}
         Dim PhyAddrLen As Integer = pMacAddr.Length
         ' A source address of 0 lets the system choose the outgoing interface.
         SendARP(CType(targetIP.Address, UInt32), 0, pMacAddr, PhyAddrLen)
-        Dim MACAddress As String = BitConverter.ToString(pMacAddr, 0, PhyAddrLen)
-        Return MACAddress
+        Return BitConverter.ToString(pMacAddr, 0, PhyAddrLen)
     End Function
 
 End Module
