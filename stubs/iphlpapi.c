@@ -6,13 +6,12 @@
  * picks the interface. Built by src/ArpScan.vbproj as libiphlpapi.dll.so beside the program.
  */
 #include <arpa/inet.h>
+#include <net/if_arp.h>
 #include <netinet/in.h>
 #include <stdint.h>
 #include <stdio.h>
 #include <sys/socket.h>
 #include <unistd.h>
-
-#define ATF_COM 0x2 /* the entry is complete */
 
 /* Copies the MAC of a complete entry for DestIP (network byte order) into Mac; 1 when found. */
 static int ReadNeighbour(uint32_t DestIP, unsigned char *Mac)
